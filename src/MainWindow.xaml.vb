@@ -307,6 +307,12 @@ Public Class MainWindow
 
 
         Catch ex As Exception
+            ' A failed write leaves the port open: close it so that a later SEND can open it again.
+            ' Close itself throws when the device was unplugged, after it has released the port.
+            Try
+                If SP IsNot Nothing AndAlso SP.IsOpen Then SP.Close()
+            Catch
+            End Try
             MessageBox.Show("NFSと通信できません(exception error)")
         End Try
 
