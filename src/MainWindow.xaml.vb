@@ -272,7 +272,7 @@ Public Class MainWindow
                 Buffer.BlockCopy(s, 0, ar, 0, 1)
 
                 'KeyCode [1Byte]
-                s = BitConverter.GetBytes(CType(Lst(CmbKey.SelectedIndex).Code, Integer))
+                s = BitConverter.GetBytes(Lst(CmbKey.SelectedIndex).Code)
                 Buffer.BlockCopy(s, 0, ar, 1, 1)
 
                 'LR [1Byte]
@@ -282,11 +282,11 @@ Public Class MainWindow
                 If ChkAlt.IsChecked = True Then Num += 4
                 If ChkCommand.IsChecked = True Then Num += 8
 
-                s = BitConverter.GetBytes(CType(Num, Integer))
+                s = BitConverter.GetBytes(Num)
                 Buffer.BlockCopy(s, 0, ar, 2, 1)
 
                 If Rb2.IsChecked = True Then
-                    s = BitConverter.GetBytes(CType(1, Integer))
+                    s = BitConverter.GetBytes(1)
                     If s.Length < 2 Then ReDim Preserve s(1)
                     Buffer.BlockCopy(s, 0, ar, 3, 1)
                 End If
