@@ -287,7 +287,6 @@ Public Class MainWindow
 
                 If Rb2.IsChecked = True Then
                     s = BitConverter.GetBytes(1)
-                    If s.Length < 2 Then ReDim Preserve s(1)
                     Buffer.BlockCopy(s, 0, ar, 3, 1)
                 End If
 
