@@ -174,8 +174,8 @@ Public Class MainWindow
 
         ' Returns the first matching entity, so if two such devices are attached, only one of them
         ' is used.
-        Dim pci As New ManagementClass("Win32_PnPEntity")
-        For Each p As ManagementObject In pci.GetInstances
+        Dim pnpEntityClass As New ManagementClass("Win32_PnPEntity")
+        For Each p As ManagementObject In pnpEntityClass.GetInstances
             Dim sName As String = p.GetPropertyValue("Name")
             ' IndexOf must be greater than 0, so a name that starts with "(COM" is skipped.
             If Not String.IsNullOrEmpty(sName) AndAlso sName.IndexOf("(COM") > 0 Then
@@ -196,8 +196,8 @@ Public Class MainWindow
 
     Private Sub GetPortList()
 
-        Dim pci As New ManagementClass("Win32_PnPEntity")
-        For Each p As ManagementObject In pci.GetInstances
+        Dim pnpEntityClass As New ManagementClass("Win32_PnPEntity")
+        For Each p As ManagementObject In pnpEntityClass.GetInstances
             Dim sName As String = p.GetPropertyValue("Name")
             ' This lists every entity with "(COM" in its name, not only this device, so any serial
             ' port can be chosen by hand.
