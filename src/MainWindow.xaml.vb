@@ -9,8 +9,8 @@ Public Class MainWindow
     ''' The port is matched on either the Japanese or the English device name, as a substring of the
     ''' entity name.
     ''' </summary>
-    Private Const DeviceName1 As String = "USB シリアル デバイス"
-    Private Const DeviceName2 As String = "USB Serial Device"
+    Private Const DeviceNameJapanese As String = "USB シリアル デバイス"
+    Private Const DeviceNameEnglish As String = "USB Serial Device"
 
     Friend WithEvents SP As SerialPort
     ''' <summary>
@@ -179,7 +179,7 @@ Public Class MainWindow
             Dim sName As String = p.GetPropertyValue("Name")
             ' IndexOf must be greater than 0, so a name that starts with "(COM" is skipped.
             If Not String.IsNullOrEmpty(sName) AndAlso sName.IndexOf("(COM") > 0 Then
-                If sName.IndexOf(DeviceName1) >= 0 OrElse sName.IndexOf(DeviceName2) >= 0 Then
+                If sName.IndexOf(DeviceNameJapanese) >= 0 OrElse sName.IndexOf(DeviceNameEnglish) >= 0 Then
                     ' For example, "USB Serial Device (COM3)" gives "(COM3)", and removing the
                     ' parentheses gives "COM3".
                     Dim num = sName.IndexOf("(COM")
